@@ -465,15 +465,15 @@ Public Class ReleaseMethod
                     'Determine if the object is the proper type and version
                     If Not IsNothing(mAppSession.Discipline) AndAlso Not DBNull.Value.Equals(compoundString.Value(Type.Missing, Type.Missing)) AndAlso Not CBool(Not (compoundString.Value(Type.Missing, Type.Missing) = mAppSession.Discipline)) Then
                         If refObject.IsDerivedFrom(CStr(ObjectClasses.datasheet)) OrElse refObject.IsDerivedFrom(CStr(ObjectClasses.eqp)) OrElse refObject.Class.Name = CStr(ObjectClasses.ppid) OrElse refObject.Class.Name = CStr(ObjectClasses.pfd) Then
-                            'add rel list
-                            mReleasableItems.Append(refObject)
-                            ' An item in several folders is appended to mReleasableItems once per
-                            ' folder, while its map entry gathers each row.
+                            ' An item in several folders is appended to mReleasableItems once,
+                            ' while its map entry gathers each row.
                             If mFolderMap.Contains(refObject.OID) Then
                                 Dim vRowList As ArrayList = DirectCast(mFolderMap(refObject.OID), ArrayList)
                                 vRowList.Add(mFolderList.Count)
                                 mFolderMap(refObject.OID) = vRowList
                             Else
+                                'add rel list
+                                mReleasableItems.Append(refObject)
                                 Dim vRowList As New ArrayList
                                 vRowList.Add(mFolderList.Count)
                                 mFolderMap.Add(refObject.OID, vRowList)
