@@ -28,9 +28,8 @@ Public Class CreateFolder
 
 
     ''' <summary>
-    ''' Never throws: errors are traced and swallowed. The result is Nothing if CreateObject failed,
-    ''' or a folder with some attributes unset if a later step failed. A Nothing discipline throws
-    ''' at Length and leaves the folder unnamed.
+    ''' The result is Nothing if CreateObject failed. A failure after the folder was created, such
+    ''' as a Nothing discipline throwing at Length, is traced and thrown.
     ''' </summary>
     Public Function Create(ByRef os As AZQObjectStore, ByVal className As String, ByVal folderName As String, ByVal discipline As String) As AZQObject
         Dim newfolder As AZQObject = Nothing
@@ -55,6 +54,7 @@ Public Class CreateFolder
         Catch ex As Exception
             ' ignore exception where cannot create more than one root folder
             Trace.WriteLine("FolderCreate Error: " & ex.ToString)
+            If newfolder IsNot Nothing Then Throw
         End Try
         Return newfolder
     End Function

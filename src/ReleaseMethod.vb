@@ -300,9 +300,9 @@ Public Class ReleaseMethod
             End If
 
             'handle the special char i.e.
-            endIndex = rev.ToLower().IndexOf("release", 1)
-            ' Cuts the text from the character before "release". The search starts at index 1, so
-            ' a leading "release" is kept. Example: "Construction Release" gives index 13 and
+            endIndex = Trim(rev).ToLower().IndexOf("release", 1)
+            ' Cuts the trimmed text from the character before "release". The search starts at index
+            ' 1, so a leading "release" is kept. Example: "Construction Release" gives index 13 and
             ' keeps "Construction".
             If endIndex <> -1 Then
                 rev = Trim(rev).Substring(0, endIndex - 1)

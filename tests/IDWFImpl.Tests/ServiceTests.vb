@@ -32,6 +32,10 @@ Public Class ServiceTests
         Assert.NotSame(p101, copy)
         Assert.Equal("P-101", copy.DisplayName())
         Assert.Equal(Of Object)("Process", copy.Attribute("OwningDiscipline").Value())
+
+        store.Server.CurrentSession.Discipline = Nothing
+        Assert.Throws(Of Exception)(Sub() store.Release("objects", p101))
+        Assert.Single(Store.Values(store.Folder("Released Documents and Data"), "Subfolders"))
     End Sub
 
     <Fact>
@@ -77,9 +81,11 @@ Public Class ServiceTests
         Dim store As New Store
         Dim p101 As AZQObject = store.Add("ProcessPlantEquipment", "P-101")
 
-        Dim container As AZQObject = store.Release("objects", p101, "construction RELEASE")(0)
+        For Each revision As String In {"construction RELEASE", "  construction RELEASE"}
+            Dim container As AZQObject = store.Release("objects", p101, revision).Last()
 
-        Assert.Equal(Store.Today & "- Construction Release For Piping: P-101", container.DisplayName())
+            Assert.Equal(Store.Today & "- Construction Release For Piping: P-101", container.DisplayName())
+        Next
     End Sub
 
     <Fact>
