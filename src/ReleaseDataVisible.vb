@@ -154,7 +154,7 @@ Public Class ReleaseDataVisible
                     If IsMajorEquipment(oCopy) Then
                         mdfolderindexList = mMap.Item(oOrig.OID)
                         For Each i As Object In mdfolderindexList
-                            CType(mLists.Item(i).Attribute("Contents"), AZDBQuery.AZQAttribute).AppendValue(oCopy, True)
+                            mLists.Item(i).Attribute("Contents").AppendValue(oCopy, True)
                         Next
                     End If
                     ' References are set from the original before its attributes are copied onto
@@ -170,7 +170,7 @@ Public Class ReleaseDataVisible
                         Dim _intOid As Integer = Convert.ToInt32(marrObjectDoc.GetValue(iCount, marrObjectDoc.GetLowerBound(1) + 1))
                         mdfolderindexList = mMap.Item(_intOid)
                         For Each objSpot As Object In mdfolderindexList
-                            CType(mLists.Item(objSpot).Attribute("Contents"), AZDBQuery.AZQAttribute).AppendValue(oCopy, True)
+                            mLists.Item(objSpot).Attribute("Contents").AppendValue(oCopy, True)
                         Next
                     End If
                 End If
@@ -225,7 +225,7 @@ Public Class ReleaseDataVisible
                             mdfolderindexList = mMap.Item(_intOid)
 
                             For Each objSpot As Object In mdfolderindexList
-                                CType(mLists.Item(objSpot).Attribute("Contents"), AZDBQuery.AZQAttribute).AppendValue(_objOld, True)
+                                mLists.Item(objSpot).Attribute("Contents").AppendValue(_objOld, True)
                             Next
                         End If
                     End If

@@ -95,8 +95,8 @@ Public Class ReleaseMethod
     Public Function IsValidReleaseItem() As Boolean
         ' Equipment and documents are accepted whatever they hold. Any other object counts only as
         ' a folder with contents somewhere in its tree.
-        If mObject.IsDerivedFrom(CStr(ObjectClasses.eqp)) OrElse _
-           mObject.IsDerivedFrom(CStr(ObjectClasses.doc)) Then
+        If mObject.IsDerivedFrom(ObjectClasses.eqp) OrElse _
+           mObject.IsDerivedFrom(ObjectClasses.doc) Then
             Return True
         Else
             If HaveContents(mObject) Then
@@ -340,14 +340,14 @@ Public Class ReleaseMethod
         Try
             ' Only FolderBase objects can hold contents; anything else gives False. A True result
             ' does not mean any item will pass the later discipline and type filters.
-            If folder.IsDerivedFrom(CStr(ObjectClasses.base)) Then
+            If folder.IsDerivedFrom(ObjectClasses.base) Then
                 ' Only the first slot is checked. The folder's own contents settle the result
                 ' before subfolders are walked.
                 If folder.Attribute("Contents", Type.Missing).HasValue(1) Then
                     Return True
                 End If
 
-                attrFolders = folder.Attribute(CStr(FolderAttrs.subfolder), Type.Missing)
+                attrFolders = folder.Attribute(FolderAttrs.subfolder, Type.Missing)
                 If attrFolders.HasValue(1) Then
                     For cntCounter As Integer = 1 To attrFolders.Count
                         If attrFolders.HasValue(cntCounter) Then
@@ -425,7 +425,7 @@ Public Class ReleaseMethod
                         subfolder1 = CType(attrSubfolder.Value(cntCounter, Type.Missing), AZQObject)
                         If subfolder1 IsNot Nothing Then
                             ' PBS containers and their whole subtree are left out.
-                            If Not subfolder1.IsDerivedFrom(CStr(ObjectClasses.pbs)) Then
+                            If Not subfolder1.IsDerivedFrom(ObjectClasses.pbs) Then
                                 'sub-folder does not have release attribute
                                 BuildReleasableItemsList(subfolder1, containerForChildren, bfolderOrSingleItem)
                             End If
@@ -463,8 +463,8 @@ Public Class ReleaseMethod
                     compoundString = refObject.Attribute("OwningDiscipline", Type.Missing)
 
                     'Determine if the object is the proper type and version
-                    If Not IsNothing(mAppSession.Discipline) AndAlso Not DBNull.Value.Equals(compoundString.Value(Type.Missing, Type.Missing)) AndAlso Not CBool(Not (compoundString.Value(Type.Missing, Type.Missing) = mAppSession.Discipline)) Then
-                        If refObject.IsDerivedFrom(CStr(ObjectClasses.datasheet)) OrElse refObject.IsDerivedFrom(CStr(ObjectClasses.eqp)) OrElse refObject.Class.Name = CStr(ObjectClasses.ppid) OrElse refObject.Class.Name = CStr(ObjectClasses.pfd) Then
+                    If Not IsNothing(mAppSession.Discipline) AndAlso Not DBNull.Value.Equals(compoundString.Value(Type.Missing, Type.Missing)) AndAlso compoundString.Value(Type.Missing, Type.Missing) = mAppSession.Discipline Then
+                        If refObject.IsDerivedFrom(ObjectClasses.datasheet) OrElse refObject.IsDerivedFrom(ObjectClasses.eqp) OrElse refObject.Class.Name = ObjectClasses.ppid OrElse refObject.Class.Name = ObjectClasses.pfd Then
                             ' An item in several folders is appended to mReleasableItems once,
                             ' while its map entry gathers each row.
                             If mFolderMap.Contains(refObject.OID) Then

@@ -149,7 +149,7 @@ Public Class ReleaseObjectOnly
                         targetFolderList = CType(mMap.Item(pObj.OID), ArrayList)
 
                         For Each jndex As Object In targetFolderList
-                            CType(mLists.Item(Convert.ToInt32(jndex)), AZQObject).Attribute("Contents").Append(copiedObj)
+                            mLists.Item(Convert.ToInt32(jndex)).Attribute("Contents").Append(copiedObj)
                         Next
                         pObj.IDWFSetReferences(copiedObj)
 

@@ -201,8 +201,8 @@ Friend Class RetrieveAllData
             ' comma-separated and paired by position. For example, "101,102" with "201,0"
             ' retrieves 101 into 201 and 102 as a new object. A non-numeric entry throws and
             ' is rethrown below.
-            Dim sources As String() = mArgs.GetValue(mArgs.GetLowerBound(0)).ToString().Split(CChar(","))
-            Dim targets As String() = mArgs.GetValue(mArgs.GetUpperBound(0)).ToString().Split(CChar(","))
+            Dim sources As String() = mArgs.GetValue(mArgs.GetLowerBound(0)).ToString().Split(","c)
+            Dim targets As String() = mArgs.GetValue(mArgs.GetUpperBound(0)).ToString().Split(","c)
 
             If (sources.GetLowerBound(0) <> targets.GetLowerBound(0)) OrElse _
                 (sources.GetUpperBound(0) <> targets.GetUpperBound(0)) Then
