@@ -241,10 +241,8 @@ Public Class ReleaseDataVisible
     ''' Pipe, ControlEquipment, Bubbles, Loop or MechanicalComponent. Those always give False.
     ''' </summary>
     Private Function IsMajorEquipment(ByRef oequipment As AZDBQuery.AZQObject) As Boolean
-        Dim sClassName As String = String.Empty
         Dim bres As Boolean = True
         Try
-            sClassName = oequipment.Class.Name
             If Not (oequipment.IsDerivedFrom("ProcessPlantEquipment") Or oequipment.IsDerivedFrom("Document")) Then
                 bres = False
             End If

@@ -377,7 +377,6 @@ Public Class ReleaseMethod
     Private Function BuildReleasableItemsList(ByRef folder As AZQObject, ByRef releaseContainer As AZQObject, ByRef bfolderOrSingleItem As Boolean) As Boolean
         Dim attrContents As AZQAttribute = Nothing
         Dim attrSubfolder As AZQAttribute = Nothing
-        Dim folder1 As AZQObject = Nothing
         Dim containerForChildren As AZQObject = Nothing
         Dim releaseContainerName As String
         Dim subfolder1 As AZQObject = Nothing

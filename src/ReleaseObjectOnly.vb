@@ -60,8 +60,6 @@ Public Class ReleaseObjectOnly
     ''' keep their order.
     ''' </summary>
     Public Sub Release()
-        Dim i As Integer
-
         Try
             If Not mRelease.IsValidReleaseItem Then
                 mServer.SendErrorMessage("No releasable equipment, datasheets, summary sheets, or diagrams were found.")

@@ -155,7 +155,7 @@ Friend Class RetrieveAllData
     ''' </summary>
     Private Sub GetAutoRetrieveSource(ByRef pfolder As AZQObject)
         Dim Contents As AZQAttribute = Nothing
-        Dim SubFolders As AZQAttribute = pfolder.Attribute("Subfolders")
+        Dim SubFolders As AZQAttribute = Nothing
         Dim pObj As AZQObject = Nothing
         Dim pSubFolder As AZQObject = Nothing
 
