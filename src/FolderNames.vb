@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class FolderNames
 
-    Public Const InformationStaus As String = "Information by Status"
+    Public Const InformationStatus As String = "Information by Status"
     Public Const ReleaseDoc As String = "Released Documents and Data"
 
 End Class

@@ -70,22 +70,22 @@ Public Class ReleaseDataVisible
 
     Public Sub ReleaseData()
         Dim oDoc() As Object = Nothing
-        Dim oEquipment As AZDBQuery.AZQObject = Nothing
+        Dim oItem As AZDBQuery.AZQObject = Nothing
         Dim oDocAtt As AZDBQuery.AZQAttribute = Nothing
         Dim boolHasDocument As Boolean = False
         Dim iDocCount As Integer = 0
         Try
-            For Each oEquipment In mItems
-                If oEquipment.IsDerivedFrom("Document") Then
+            For Each oItem In mItems
+                If oItem.IsDerivedFrom("Document") Then
                     iDocCount = iDocCount + 1
                     boolHasDocument = True
                     ' The array grows by one slot per document, for example three documents give
                     ' oDoc(0) to oDoc(2).
                     ReDim Preserve oDoc(iDocCount - 1)
-                    oDoc(iDocCount - 1) = oEquipment
+                    oDoc(iDocCount - 1) = oItem
                     ' Every document in the release set has its Dirty flag set to False before
                     ' DataOnDocument is called.
-                    oDocAtt = oEquipment.Attribute("Dirty", 0)
+                    oDocAtt = oItem.Attribute("Dirty", 0)
                     If Not oDocAtt Is Nothing Then
                         oDocAtt.Value() = False
                     End If
@@ -169,8 +169,8 @@ Public Class ReleaseDataVisible
                         ' mMap.
                         Dim _intOid As Integer = Convert.ToInt32(marrObjectDoc.GetValue(iCount, marrObjectDoc.GetLowerBound(1) + 1))
                         mdfolderindexList = mMap.Item(_intOid)
-                        For Each objSpot As Object In mdfolderindexList
-                            mLists.Item(objSpot).Attribute("Contents").AppendValue(oCopy, True)
+                        For Each folderIndex As Object In mdfolderindexList
+                            mLists.Item(folderIndex).Attribute("Contents").AppendValue(oCopy, True)
                         Next
                     End If
                 End If
@@ -224,8 +224,8 @@ Public Class ReleaseDataVisible
                             Dim _intOid As Integer = Convert.ToInt32(marrObjectDoc.GetValue(i, marrObjectDoc.GetLowerBound(1) + 1))
                             mdfolderindexList = mMap.Item(_intOid)
 
-                            For Each objSpot As Object In mdfolderindexList
-                                mLists.Item(objSpot).Attribute("Contents").AppendValue(_objOld, True)
+                            For Each folderIndex As Object In mdfolderindexList
+                                mLists.Item(folderIndex).Attribute("Contents").AppendValue(_objOld, True)
                             Next
                         End If
                     End If

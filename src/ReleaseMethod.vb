@@ -213,7 +213,7 @@ Public Class ReleaseMethod
     ''' Find Folder - Information by Status and ReleasedDocumentsAndData
     ''' </summary>
     Private Sub FindFolder()
-        Dim folder1 As AZQObject = Nothing
+        Dim informationFolder As AZQObject = Nothing
         Dim classMembers As AZQObjectCollection = Nothing
         Dim objectStore As AZQObjectStore = Nothing
         Try
@@ -222,15 +222,15 @@ Public Class ReleaseMethod
             ' of some parent.
             classMembers = mServer.ClassStore.FindClass("Folder").Members
             'get   information folder
-            folder1 = classMembers.FindMatchingObject(FolderAttrs.name, FolderNames.InformationStaus)
+            informationFolder = classMembers.FindMatchingObject(FolderAttrs.name, FolderNames.InformationStatus)
 
             'not find .create it.
-            If folder1 Is Nothing Then
+            If informationFolder Is Nothing Then
                 ' New standard folders get an empty discipline, so CreateFolder sets
                 ' CheckForDiscipline to False on them instead of an owner.
                 Using cf As CreateFolder = New CreateFolder
                     objectStore = mServer.ObjectStore
-                    folder1 = cf.Create(objectStore, ObjectClasses.folder, FolderNames.InformationStaus, "")
+                    informationFolder = cf.Create(objectStore, ObjectClasses.folder, FolderNames.InformationStatus, "")
                 End Using
             End If
 
@@ -245,7 +245,7 @@ Public Class ReleaseMethod
                 End Using
 
                 'this folder is not existed, so add it under of information folder.
-                folder1.Attribute(FolderAttrs.subfolder, Type.Missing).AppendValue(mRootFolder, Type.Missing, Type.Missing)
+                informationFolder.Attribute(FolderAttrs.subfolder, Type.Missing).AppendValue(mRootFolder, Type.Missing, Type.Missing)
             End If
         Catch ex As Exception
             Throw New Exception("ReleaseMethod FindFolder Error " & ex.Message)
@@ -284,10 +284,10 @@ Public Class ReleaseMethod
                 ' empty. With no linked folders at all, the display name is used.
                 If attrFolders.HasValue(1) Then
 
-                    For conCounter2 As Integer = 1 To attrFolders.Count
+                    For cntCounter As Integer = 1 To attrFolders.Count
                         'only for Information by Status
-                        If attrFolders.HasValue(conCounter2) Then
-                            refSource = CType(attrFolders.Value(conCounter2, Type.Missing), AZQObject)
+                        If attrFolders.HasValue(cntCounter) Then
+                            refSource = CType(attrFolders.Value(cntCounter, Type.Missing), AZQObject)
                             If refSource.Attribute("EBSOrSBS", Type.Missing).Value(Type.Missing, Type.Missing) = False Then
                                 eqpSysName = CStr(refSource.Attribute("FolderName", Type.Missing).Value(Type.Missing, Type.Missing))
                             End If
@@ -379,7 +379,7 @@ Public Class ReleaseMethod
         Dim attrSubfolder As AZQAttribute = Nothing
         Dim containerForChildren As AZQObject = Nothing
         Dim releaseContainerName As String
-        Dim subfolder1 As AZQObject = Nothing
+        Dim subfolder As AZQObject = Nothing
         BuildReleasableItemsList = False
         Dim itemStore As AZQObjectStore = Nothing
         Try
@@ -421,12 +421,12 @@ Public Class ReleaseMethod
             If attrSubfolder.HasValue(1) Then
                 For cntCounter As Integer = 1 To attrSubfolder.Count
                     If attrSubfolder.HasValue(cntCounter) Then
-                        subfolder1 = CType(attrSubfolder.Value(cntCounter, Type.Missing), AZQObject)
-                        If subfolder1 IsNot Nothing Then
+                        subfolder = CType(attrSubfolder.Value(cntCounter, Type.Missing), AZQObject)
+                        If subfolder IsNot Nothing Then
                             ' PBS containers and their whole subtree are left out.
-                            If Not subfolder1.IsDerivedFrom(ObjectClasses.pbs) Then
+                            If Not subfolder.IsDerivedFrom(ObjectClasses.pbs) Then
                                 'sub-folder does not have release attribute
-                                BuildReleasableItemsList(subfolder1, containerForChildren, bfolderOrSingleItem)
+                                BuildReleasableItemsList(subfolder, containerForChildren, bfolderOrSingleItem)
                             End If
                         End If
                     End If
@@ -446,10 +446,10 @@ Public Class ReleaseMethod
     ''' <param name="attrContents"></param>
     ''' <returns></returns>
     Private Function DealWithFolderContents(ByRef attrContents As AZQAttribute) As Boolean
-        Dim succe As Boolean = True
+        Dim success As Boolean = True
 
         Dim refObject As AZQObject = Nothing
-        Dim compoundString As AZQAttribute = Nothing
+        Dim owningDiscipline As AZQAttribute = Nothing
 
         Try
             For cntCounter As Integer = 1 To attrContents.Count
@@ -459,10 +459,10 @@ Public Class ReleaseMethod
                     ' OwningDiscipline is not DBNull and equals it. Datasheets and equipment match
                     ' together with their subclasses, while PPID and PFD match only by exact class
                     ' name. Documents are not gathered here.
-                    compoundString = refObject.Attribute("OwningDiscipline", Type.Missing)
+                    owningDiscipline = refObject.Attribute("OwningDiscipline", Type.Missing)
 
                     'Determine if the object is the proper type and version
-                    If Not IsNothing(mAppSession.Discipline) AndAlso Not DBNull.Value.Equals(compoundString.Value(Type.Missing, Type.Missing)) AndAlso compoundString.Value(Type.Missing, Type.Missing) = mAppSession.Discipline Then
+                    If Not IsNothing(mAppSession.Discipline) AndAlso Not DBNull.Value.Equals(owningDiscipline.Value(Type.Missing, Type.Missing)) AndAlso owningDiscipline.Value(Type.Missing, Type.Missing) = mAppSession.Discipline Then
                         If refObject.IsDerivedFrom(ObjectClasses.datasheet) OrElse refObject.IsDerivedFrom(ObjectClasses.eqp) OrElse refObject.Class.Name = ObjectClasses.ppid OrElse refObject.Class.Name = ObjectClasses.pfd Then
                             ' An item in several folders is appended to mReleasableItems once,
                             ' while its map entry gathers each row.
@@ -487,7 +487,7 @@ Public Class ReleaseMethod
         End Try
 
         ' Always True; failures throw.
-        Return succe
+        Return success
     End Function
 
     ''' <summary>

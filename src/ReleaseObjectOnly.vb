@@ -100,7 +100,7 @@ Public Class ReleaseObjectOnly
     Private Sub ReleaseData()
         Dim rootFolder As AZQObject = Nothing
         Dim pObj As AZQObject = Nothing
-        Dim bIsFolder As Boolean
+        Dim bInThisPass As Boolean
         Dim i As Integer = 0
         Dim targetFolderList As ArrayList
         Dim dirty As AZQAttribute = Nothing
@@ -119,19 +119,19 @@ Public Class ReleaseObjectOnly
             For i = 1 To 2
                 For Each pObj In mItems 'the object could be either external document or internal object
 
-                    bIsFolder = False
+                    bInThisPass = False
 
                     If (i = 1) Then
                         If Not pObj.IsDerivedFrom("Document") Then
-                            bIsFolder = True
+                            bInThisPass = True
                         End If
                     Else
                         If pObj.IsDerivedFrom("Document") Then
-                            bIsFolder = True
+                            bInThisPass = True
                         End If
                     End If
 
-                    If bIsFolder Then
+                    If bInThisPass Then
 
                         ' Cleared on the source before the copy is made and before attributes
                         ' are copied from it below.
@@ -146,8 +146,8 @@ Public Class ReleaseObjectOnly
                         ' the Catch.
                         targetFolderList = CType(mMap.Item(pObj.OID), ArrayList)
 
-                        For Each jndex As Object In targetFolderList
-                            mLists.Item(Convert.ToInt32(jndex)).Attribute("Contents").Append(copiedObj)
+                        For Each folderIndex As Object In targetFolderList
+                            mLists.Item(Convert.ToInt32(folderIndex)).Attribute("Contents").Append(copiedObj)
                         Next
                         pObj.IDWFSetReferences(copiedObj)
 

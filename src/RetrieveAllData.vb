@@ -26,10 +26,10 @@ Friend Class RetrieveAllData
     ''' The arguments must cast to Object(), so a value-type array such as Integer() fails here.
     ''' The object store and session are taken once, at construction.
     ''' </summary>
-    Public Sub New(ByRef self As AZQObject, ByRef server As AZQGlobals, ByRef ABEAruments As System.Array)
+    Public Sub New(ByRef self As AZQObject, ByRef server As AZQGlobals, ByRef arguments As System.Array)
         mObject = self
         mServer = server
-        mArgs = CType(ABEAruments, Object())
+        mArgs = CType(arguments, Object())
         mObjStore = mServer.ObjectStore
         mSession = mServer.CurrentSession
     End Sub
@@ -59,16 +59,16 @@ Friend Class RetrieveAllData
 
 #Region "Methods"
     Public Sub RetrieveData()
-        Dim mDiscipline As String
-        mDiscipline = mSession.Discipline.Trim()
-        Dim dis As AZQAttribute = Nothing
+        Dim sessionDiscipline As String
+        sessionDiscipline = mSession.Discipline.Trim()
+        Dim owningDiscipline As AZQAttribute = Nothing
         Try
             ' The folder must have an owning discipline that differs from the session's,
             ' ignoring case and outer spaces. When it has no value, nothing is done and no
             ' message is sent.
-            dis = mObject.Attribute("OwningDiscipline")
-            If dis.HasValue() Then
-                If Not String.Compare(dis.Value().ToString().Trim(), mDiscipline, True) = 0 Then
+            owningDiscipline = mObject.Attribute("OwningDiscipline")
+            If owningDiscipline.HasValue() Then
+                If Not String.Compare(owningDiscipline.Value().ToString().Trim(), sessionDiscipline, True) = 0 Then
                     If mObject.IsDerivedFrom("RetrievableFolder") Then
                         RetrieveImplementation()
                     Else
@@ -115,7 +115,7 @@ Friend Class RetrieveAllData
 
             CopyOrUpdateObject(bIsAuto)
             Dim pObj As AZQObject = Nothing
-            Dim pFolder As AZQObject = Nothing
+            Dim pSource As AZQObject = Nothing
 
             'IDWF7.1 traverse pfd and ppid docs to set shared associations
             Dim i As Integer = 0
@@ -132,8 +132,8 @@ Friend Class RetrieveAllData
                     If pObj.IsDerivedFrom("PFD") OrElse pObj.IsDerivedFrom("PPID") Then
                         ' The map holds the released source document of each copy, keyed by
                         ' the copy's OID.
-                        pFolder = CType(mNewDocMap.Item(pObj.OID), AZQObject)
-                        pObj.IDWFSetSharedAssociations(pFolder, mAssociationObjects)
+                        pSource = CType(mNewDocMap.Item(pObj.OID), AZQObject)
+                        pObj.IDWFSetSharedAssociations(pSource, mAssociationObjects)
                     End If
                 Next
             End If
@@ -270,7 +270,7 @@ Friend Class RetrieveAllData
     Private Sub CopyOrUpdateObject(ByVal bIsAuto As Boolean)
         Try
             Dim i As Integer
-            Dim bIsFolder As Boolean
+            Dim bInThisPass As Boolean
             Dim bIsDocument As Boolean
             Dim pObj As AZQObject = Nothing
             Dim pExistingObj As AZQObject = Nothing
@@ -281,16 +281,16 @@ Friend Class RetrieveAllData
             For i = 1 To 2
                 For Each pObj In mReleasedItemColl    'pObj could be an external document or an internal object
 
-                    bIsFolder = False
+                    bInThisPass = False
                     bIsDocument = pObj.IsDerivedFrom("Document")
                     If i = 1 Then
-                        bIsFolder = Not bIsDocument
+                        bInThisPass = Not bIsDocument
                     ElseIf i = 2 Then
-                        bIsFolder = bIsDocument
+                        bInThisPass = bIsDocument
                     End If
 
 
-                    If bIsFolder Then
+                    If bInThisPass Then
                         If bIsAuto Then
                             pExistingObj = pObj.IDWFRetrieveObjectOrContainer
                         Else
