@@ -1,6 +1,6 @@
 ''' <summary>
-''' These are attribute names in the store. ReleaseMethod also writes several of them as literals,
-''' so a rename must change both.
+''' These are attribute names in the store. ReleaseDataVisible, ReleaseObjectOnly and
+''' RetrieveAllData also write several of them as literals, so a rename must change both.
 ''' </summary>
 Public Class FolderAttrs
     Public Const name As String = "FolderName"

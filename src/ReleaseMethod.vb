@@ -220,7 +220,7 @@ Public Class ReleaseMethod
 
             ' Searches every Folder object in the store by exact FolderName, not only the children
             ' of some parent.
-            classMembers = mServer.ClassStore.FindClass("Folder").Members
+            classMembers = mServer.ClassStore.FindClass(ObjectClasses.folder).Members
             'get   information folder
             informationFolder = classMembers.FindMatchingObject(FolderAttrs.name, FolderNames.InformationStatus)
 
@@ -288,8 +288,8 @@ Public Class ReleaseMethod
                         'only for Information by Status
                         If attrFolders.HasValue(cntCounter) Then
                             refSource = CType(attrFolders.Value(cntCounter, Type.Missing), AZQObject)
-                            If refSource.Attribute("EBSOrSBS", Type.Missing).Value(Type.Missing, Type.Missing) = False Then
-                                eqpSysName = CStr(refSource.Attribute("FolderName", Type.Missing).Value(Type.Missing, Type.Missing))
+                            If refSource.Attribute(FolderAttrs.ebs, Type.Missing).Value(Type.Missing, Type.Missing) = False Then
+                                eqpSysName = CStr(refSource.Attribute(FolderAttrs.name, Type.Missing).Value(Type.Missing, Type.Missing))
                             End If
                         End If
                     Next
@@ -343,7 +343,7 @@ Public Class ReleaseMethod
             If folder.IsDerivedFrom(ObjectClasses.base) Then
                 ' Only the first slot is checked. The folder's own contents settle the result
                 ' before subfolders are walked.
-                If folder.Attribute("Contents", Type.Missing).HasValue(1) Then
+                If folder.Attribute(FolderAttrs.contents, Type.Missing).HasValue(1) Then
                     Return True
                 End If
 
@@ -391,7 +391,7 @@ Public Class ReleaseMethod
 
             Else
 
-                releaseContainerName = CStr(folder.Attribute("FolderName", Type.Missing).Value(1, Type.Missing))
+                releaseContainerName = CStr(folder.Attribute(FolderAttrs.name, Type.Missing).Value(1, Type.Missing))
 
                 Using cf As CreateFolder = New CreateFolder
                     itemStore = mServer.ObjectStore
@@ -459,7 +459,7 @@ Public Class ReleaseMethod
                     ' OwningDiscipline is not DBNull and equals it. Datasheets and equipment match
                     ' together with their subclasses, while PPID and PFD match only by exact class
                     ' name. Documents are not gathered here.
-                    owningDiscipline = refObject.Attribute("OwningDiscipline", Type.Missing)
+                    owningDiscipline = refObject.Attribute(FolderAttrs.discipline, Type.Missing)
 
                     'Determine if the object is the proper type and version
                     If Not IsNothing(mAppSession.Discipline) AndAlso Not DBNull.Value.Equals(owningDiscipline.Value(Type.Missing, Type.Missing)) AndAlso owningDiscipline.Value(Type.Missing, Type.Missing) = mAppSession.Discipline Then
